@@ -245,8 +245,10 @@ Public Class frmMain
         Const caZipFilename As String = "BCPV3Backup.zip"
         Dim sZipFileName As String = System.AppDomain.CurrentDomain.BaseDirectory & caZipFilename
         Try
+            ' CreateFromDirectory does not overwrite, so an earlier run's zip is deleted first.
             ' False keeps the temp folder name out of entry paths, so ftf, image and the other
             ' items sit at the zip root. Entry names are encoded as Shift_JIS rather than UTF-8.
+            gf_File_Delete(sZipFileName)
             ZipFile.CreateFromDirectory(sBackup, sZipFileName, CompressionLevel.Optimal, False, System.Text.Encoding.GetEncoding("shift_jis"))
             '' 作成されたバックアップの一時フォルダの削除 ''
             gf_Folder_AllFileDelete(sBackup)

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Threading
 
 ''' <summary>
@@ -7,8 +8,13 @@ Imports System.Threading
 ''' </summary>
 Friend Module FormDriver
 
-    ''' <summary>Where the program writes BCPV3Backup.zip and its temp folder: beside itself.</summary>
-    Friend ReadOnly sProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    ''' <summary>
+    ''' The program writes BCPV3Backup.zip and its temp folder BCPV3Backup beside itself, joined to
+    ''' the base folder by plain concatenation. The test host's base folder has no trailing
+    ''' separator under Mono, so both land in tests/bin/Debug, named net48BCPV3Backup….
+    ''' </summary>
+    Friend ReadOnly sZip As String = AppDomain.CurrentDomain.BaseDirectory & "BCPV3Backup.zip"
+    Friend ReadOnly sTempFolder As String = AppDomain.CurrentDomain.BaseDirectory & "BCPV3Backup"
 
     Sub New()
         ' Mono keeps the registry in files: the current user's under $HOME/.mono/registry and the
@@ -23,6 +29,24 @@ Friend Module FormDriver
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "bcpv3test-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
         Return sFolder
+    End Function
+
+    ''' <summary>
+    ''' Writes meishi.ini into sFolder: BASEPATH in [EPSDIR], and the four CONNECT keys with the
+    ''' database name and server given.
+    ''' </summary>
+    Friend Sub WriteMeishiIni(sFolder As String, sBasePath As String, sDatabase As String, sServer As String)
+        File.WriteAllText(Path.Combine(sFolder, "meishi.ini"),
+                          "[EPSDIR]" & vbCrLf & "BASEPATH=" & sBasePath & vbCrLf &
+                          "[CONNECT]" & vbCrLf & "ODBCDB=" & sDatabase & vbCrLf & "ODBCUSER=bcuser" & vbCrLf &
+                          "USERPASS=bcpass" & vbCrLf & "BCSRV=" & sServer & vbCrLf)
+    End Sub
+
+    ''' <summary>The entry names of the zip the program made, read as Shift_JIS.</summary>
+    Friend Function ZipEntries() As List(Of String)
+        Using zip As ZipArchive = ZipFile.Open(sZip, ZipArchiveMode.Read, Text.Encoding.GetEncoding("shift_jis"))
+            Return zip.Entries.Select(Function(entry) entry.FullName).ToList()
+        End Using
     End Function
 
     ''' <summary>
