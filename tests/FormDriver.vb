@@ -16,15 +16,6 @@ Friend Module FormDriver
     Friend ReadOnly sZip As String = AppDomain.CurrentDomain.BaseDirectory & "BCPV3Backup.zip"
     Friend ReadOnly sTempFolder As String = AppDomain.CurrentDomain.BaseDirectory & "BCPV3Backup"
 
-    Sub New()
-        ' Mono keeps the registry in files: the current user's under $HOME/.mono/registry and the
-        ' machine's under MONO_REGISTRY_PATH. Both point into a temporary folder before the first
-        ' registry access, so that the tests never touch the machine's own.
-        Dim sHome As String = NewFolder()
-        Environment.SetEnvironmentVariable("HOME", sHome)
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(sHome, "machine"))
-    End Sub
-
     Friend Function NewFolder() As String
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "bcpv3test-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
