@@ -35,7 +35,7 @@ Public Class FontBackupTests
             Assert.Contains("font/bcpv3user.ttf", lstEntry)
 
             Assert.Equal({"終了"}, PressBackup(sFolder, False, False))
-            Assert.DoesNotContain(ZipEntries(), Function(sName) sName.StartsWith("font/") AndAlso sName <> "font/")
+            Assert.DoesNotContain(ZipEntries(), Function(sName) sName.StartsWith("font/"))
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(sFontKey, False)
             Registry.CurrentUser.DeleteSubKeyTree(sFontKey, False)
