@@ -254,6 +254,9 @@ Public Class frmMain
             gf_Folder_AllFileDelete(sBackup)
             gf_Folder_Delete(sBackup)
         Catch ex As Exception
+            Cursor = Cursors.Default
+            MessageBox.Show(ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
         End Try
 
         Cursor = Cursors.Default
@@ -284,6 +287,8 @@ Public Class frmMain
         '
         '**************************************************************************
         gf_Database_BackUp = False
+        ' Declared before Try so that the error path can close it.
+        Dim cnt As New SqlClient.SqlConnection
 
         Try
             Dim str_file As String
@@ -291,7 +296,6 @@ Public Class frmMain
 
 
             '' データベース接続設定を行う
-            Dim cnt As New SqlClient.SqlConnection
             Dim csb As New SqlClient.SqlConnectionStringBuilder
             csb.DataSource = sServer
             csb.InitialCatalog = sDatabase
@@ -335,6 +339,7 @@ Public Class frmMain
             gf_Database_BackUp = True
 
         Catch ex As Exception
+            cnt.Close()
             MessageBox.Show(ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function
         End Try

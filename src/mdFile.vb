@@ -81,8 +81,9 @@ Module mdFile
             For Each subdir In subdirs
                 ' コピー
                 Dim sTmpFolder As String = System.IO.Path.Combine(sFolderTo, subdir.Name)
-                ' The same flag is passed down, so the whole tree below the source is copied.
-                gf_Folder_Copy(subdir.FullName, sTmpFolder, bCopySubFolder)
+                ' The same flag is passed down, so the whole tree below the source is copied. A
+                ' failure in a subfolder stops the copy and returns False, as a failed file does.
+                If gf_Folder_Copy(subdir.FullName, sTmpFolder, bCopySubFolder) = False Then Exit Function
             Next
         End If
 
@@ -388,16 +389,18 @@ Module mdFile
 
         Try
             '指定したファイル名の書き込み用オープン
-            Dim sw As New System.IO.StreamWriter(sFileName, bAppend, sEncording)
+            ' Using closes the file on a failed write as well.
+            Using sw As New System.IO.StreamWriter(sFileName, bAppend, sEncording)
 
-            '書き込みの実行
-            For i = 0 To lstWrite.Count - 1
-                sSave = lstWrite(i)
-                sw.WriteLine(sSave)
-            Next
+                '書き込みの実行
+                For i = 0 To lstWrite.Count - 1
+                    sSave = lstWrite(i)
+                    sw.WriteLine(sSave)
+                Next
 
-            'ファイルのクローズ
-            sw.Close()
+                'ファイルのクローズ
+                sw.Close()
+            End Using
 
         Catch ex As Exception
             Exit Function

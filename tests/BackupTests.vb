@@ -73,4 +73,31 @@ Public Class BackupTests
         Assert.False(Directory.Exists(sTempFolder))
     End Sub
 
+    <Fact>
+    Public Sub BackupShowsAnErrorWhenTheZipCannotBeMade()
+        Dim sFolder As String = MakeInstallFolder("")
+        ' A folder standing where the zip goes makes the zip's creation fail.
+        Directory.CreateDirectory(sZip)
+        Try
+            Assert.Equal({"エラー"}, PressBackup(sFolder, False, False))
+        Finally
+            Directory.Delete(sZip)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFolderCopyThatFailsInASubfolderReturnsFalse()
+        Dim sFrom As String = NewFolder()
+        Dim sTo As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(sFrom, "sub"))
+        File.WriteAllText(Path.Combine(sFrom, "sub", "install.dat"), "sub")
+        ' A file standing where the subfolder's copy goes makes its file's copy fail.
+        File.WriteAllText(Path.Combine(sTo, "sub"), "")
+        Dim bCopied As Boolean = True
+
+        RunOnUi(Sub() bCopied = gf_Folder_Copy(sFrom, sTo, True), Sub(frmOpen) frmOpen.Close())
+
+        Assert.False(bCopied)
+    End Sub
+
 End Class
