@@ -38,29 +38,29 @@ Module mdCommon
             KeyName = "BASEPATH"
             GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
             ' The value is the text before the first null character the call wrote.
-            sBasePath = RetNum.Substring(0, RetNum.IndexOf("" & vbNullChar))
+            sBasePath = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
 
             ApplicationName = "CONNECT"
 
             '' データーベース名 ''
             KeyName = "ODBCDB"
             GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-            sDatabase = RetNum.Substring(0, RetNum.IndexOf("" & vbNullChar))
+            sDatabase = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
             If sDatabase <> "" Then
                 '' データーベース ID ''
                 KeyName = "ODBCUSER"
                 GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                sID = RetNum.Substring(0, RetNum.IndexOf("" & vbNullChar))
+                sID = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
                 If sID <> "" Then
                     '' データーベース パスワード ''
                     KeyName = "USERPASS"
                     GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                    sPass = RetNum.Substring(0, RetNum.IndexOf("" & vbNullChar))
+                    sPass = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
                     If sPass <> "" Then
                         '' データーベース サーバー ''
                         KeyName = "BCSRV"
                         GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                        sServer = RetNum.Substring(0, RetNum.IndexOf("" & vbNullChar))
+                        sServer = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
                         If sServer <> "" Then
                             LoadV3IniFile = True
                         End If

@@ -237,7 +237,7 @@ Module mdFile
         Dim objFileInfo As System.IO.FileInfo()
         For iCnt = 0 To df.Count - 1
 
-            objFileInfo = objDirectory.GetFiles(df(iCnt), CType(IIf(bSubFolderSearch = True, System.IO.SearchOption.AllDirectories, System.IO.SearchOption.TopDirectoryOnly), System.IO.SearchOption))
+            objFileInfo = objDirectory.GetFiles(df(iCnt), If(bSubFolderSearch = True, System.IO.SearchOption.AllDirectories, System.IO.SearchOption.TopDirectoryOnly))
             For Each objSubFile In objFileInfo
                 If bGetFullPath = True Then
                     ' Full paths are built from DirectoryName and Name joined by a backslash.
