@@ -49,7 +49,6 @@ Module mdFile
         ' 備考：
         '**************************************************************************
         Dim dir As New System.IO.DirectoryInfo(sFolderFrom)
-        Dim lstSouceFile As New List(Of String)
 
         gf_Folder_Copy = False
 

@@ -1,5 +1,4 @@
 Imports System
-Imports Microsoft
 Imports Microsoft.Win32
 
 
