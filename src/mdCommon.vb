@@ -25,42 +25,42 @@ Module mdCommon
     Function LoadV3IniFile(sBizCardInstallPath As String, ByRef sBasePath As String, ByRef sServer As String, ByRef sDatabase As String, ByRef sID As String, ByRef sPass As String) As Boolean
 
         ' One 1024-character buffer is reused for every key; longer values are cut to fit.
-        Dim RetNum As String = New String(" "c, 1024)
+        Dim ReturnedString As String = New String(" "c, 1024)
         Dim ApplicationName As String
         Dim KeyName As String
-        Dim sTest As String = sBizCardInstallPath & "meishi.ini"
+        Dim sIniFile As String = sBizCardInstallPath & "meishi.ini"
         LoadV3IniFile = False
 
-        If System.IO.File.Exists(sTest) = True Then
+        If System.IO.File.Exists(sIniFile) = True Then
 
             '' BasePath(保存場所)  ''
             ApplicationName = "EPSDIR"
             KeyName = "BASEPATH"
-            GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
+            GetPrivateProfileString(ApplicationName, KeyName, "", ReturnedString, ReturnedString.Length, sIniFile)
             ' The value is the text before the first null character the call wrote.
-            sBasePath = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
+            sBasePath = ReturnedString.Substring(0, ReturnedString.IndexOf(vbNullChar))
 
             ApplicationName = "CONNECT"
 
             '' データーベース名 ''
             KeyName = "ODBCDB"
-            GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-            sDatabase = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
+            GetPrivateProfileString(ApplicationName, KeyName, "", ReturnedString, ReturnedString.Length, sIniFile)
+            sDatabase = ReturnedString.Substring(0, ReturnedString.IndexOf(vbNullChar))
             If sDatabase <> "" Then
                 '' データーベース ID ''
                 KeyName = "ODBCUSER"
-                GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                sID = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
+                GetPrivateProfileString(ApplicationName, KeyName, "", ReturnedString, ReturnedString.Length, sIniFile)
+                sID = ReturnedString.Substring(0, ReturnedString.IndexOf(vbNullChar))
                 If sID <> "" Then
                     '' データーベース パスワード ''
                     KeyName = "USERPASS"
-                    GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                    sPass = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
+                    GetPrivateProfileString(ApplicationName, KeyName, "", ReturnedString, ReturnedString.Length, sIniFile)
+                    sPass = ReturnedString.Substring(0, ReturnedString.IndexOf(vbNullChar))
                     If sPass <> "" Then
                         '' データーベース サーバー ''
                         KeyName = "BCSRV"
-                        GetPrivateProfileString(ApplicationName, KeyName, "", RetNum, RetNum.Length, sTest)
-                        sServer = RetNum.Substring(0, RetNum.IndexOf(vbNullChar))
+                        GetPrivateProfileString(ApplicationName, KeyName, "", ReturnedString, ReturnedString.Length, sIniFile)
+                        sServer = ReturnedString.Substring(0, ReturnedString.IndexOf(vbNullChar))
                         If sServer <> "" Then
                             LoadV3IniFile = True
                         End If

@@ -63,11 +63,11 @@ Module mdFile
         ''コピー元にあるすべてのファイルを ''
         Dim files As System.IO.FileInfo() = dir.GetFiles()
         For Each file As System.IO.FileInfo In files
-            Dim sImagePictFileTo As String = System.IO.Path.Combine(sFolderTo, file.Name) 'コピー先のパス
+            Dim sFileTo As String = System.IO.Path.Combine(sFolderTo, file.Name) 'コピー先のパス
             Try
                 ' Existing files in the destination are overwritten. The first file that fails
                 ' shows the error and returns False, so later files and subfolders are not copied.
-                file.CopyTo(sImagePictFileTo, True)
+                file.CopyTo(sFileTo, True)
             Catch ex As Exception
                 MessageBox.Show(ex.ToString)
                 Exit Function
@@ -79,10 +79,10 @@ Module mdFile
             Dim subdir As System.IO.DirectoryInfo
             For Each subdir In subdirs
                 ' コピー
-                Dim sTmpFolder As String = System.IO.Path.Combine(sFolderTo, subdir.Name)
+                Dim sSubFolderTo As String = System.IO.Path.Combine(sFolderTo, subdir.Name)
                 ' The same flag is passed down, so the whole tree below the source is copied. A
                 ' failure in a subfolder stops the copy and returns False, as a failed file does.
-                If gf_Folder_Copy(subdir.FullName, sTmpFolder, bCopySubFolder) = False Then Exit Function
+                If gf_Folder_Copy(subdir.FullName, sSubFolderTo, bCopySubFolder) = False Then Exit Function
             Next
         End If
 
