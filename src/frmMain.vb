@@ -184,7 +184,7 @@ Public Class frmMain
             Dim df_Type1 As New Dictionary(Of String, String)
             Dim df_Type2 As New Dictionary(Of String, String)
             df_Type1 = gf_GetRegistryFontInfo(0) '' "Windows NT\CurrentVersion\Fonts" から取得したフォントレジストリ
-            df_Type2 = gf_GetRegistryFontInfo(1) '' "FontSubstitutes" から取得したフォント代替レジストリ
+            df_Type2 = gf_GetRegistryFontInfo(1) '' 現在のユーザーの "Windows NT\CurrentVersion\Fonts" から取得したフォントレジストリ
 
             ' Copies run without overwrite and the result is ignored. A missing font file, or one
             ' already copied under the same name, is skipped silently.
@@ -197,7 +197,7 @@ Public Class frmMain
                 Call gf_File_Copy(sTargetFolder, sBackup & str_Folder & "\" & str_File)
             Next
 
-            '' フォントのバックアップ:[フォントの置き換え(FontSubstitutes)] ''
+            '' フォントのバックアップ:[ユーザー単位のフォント] ''
             For Each FontName In df_Type2.Keys
 
                 sTargetFolder = df_Type2.Item(FontName)     '' フォントのフルパス
@@ -219,7 +219,7 @@ Public Class frmMain
 
         Dim dfReg As New Dictionary(Of String, String)
         Dim lstFile As New List(Of String)
-        dfReg = gf_GetRegistryGaijiInfo() '' "Console/TrueTypeFont" から取得した外字レジストリ
+        dfReg = gf_GetRegistryGaijiInfo() '' "EUDC\932" から取得した外字レジストリ
         For Each FontID In dfReg.Keys
 
             '' C:\WINDOWS\Fonts\外字(XXX.tte,xxx.bcf)のコピー 
